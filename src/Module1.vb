@@ -25,7 +25,7 @@ Module Module1
             End If
         Catch ex As Exception
             Dim assembly_path As String = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
-            Dim index As Integer = assembly_path.IndexOf(":".ToCharArray())
+            Dim index As Integer = assembly_path.IndexOf(":"c)
             licence_location = assembly_path.Substring(index + 2)
         Finally
 
