@@ -35,8 +35,7 @@ Module Module1
         With file_dialog
             .Title = "Molimo odaberite licencu"
             .Filter = "Licenca |*.license"
-            Dim file_result = .ShowDialog
-            If (file_result = Windows.Forms.DialogResult.OK) Then
+            If (.ShowDialog = Windows.Forms.DialogResult.OK) Then
                 Try
                     Dim fInfo As FileInfo
                     Dim fSecurity As System.Security.AccessControl.FileSecurity
